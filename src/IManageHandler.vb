@@ -378,6 +378,7 @@ Public Class IManageHandler
             Return False
         End If
 
+        sIManageMatter = sFoundIManageMatter
         Return True
     End Function
 
