@@ -166,7 +166,7 @@ Friend Class DocumentSelectorWindow
                         If oMatTreeDS.Tables.Count > 0 Then
                             If oMatTreeDS.Tables(0).Rows IsNot Nothing Then
 
-                                For Each oRow As Data.DataRow In oMatTreeDS.Tables(0).Rows
+                                For Each oRow As DataRow In oMatTreeDS.Tables(0).Rows
 
                                     Dim oItm As New MatterItem
 
@@ -344,7 +344,7 @@ Friend Class DocumentSelectorWindow
             Me.Left = nLeft
             Me.Top = nTop
             If sMaximized = "True" Then
-                Me.WindowState = Windows.WindowState.Maximized
+                Me.WindowState = WindowState.Maximized
             Else
                 Me.Height = nHeight
                 Me.Width = nWidth
@@ -399,7 +399,7 @@ Friend Class DocumentSelectorWindow
                 oKey.SetValue("Top", Me.Top.ToString, Microsoft.Win32.RegistryValueKind.String)
                 oKey.SetValue("Width", Me.Width.ToString, Microsoft.Win32.RegistryValueKind.String)
                 oKey.SetValue("Height", Me.Height.ToString, Microsoft.Win32.RegistryValueKind.String)
-                If Me.WindowState = Windows.WindowState.Maximized Then
+                If Me.WindowState = WindowState.Maximized Then
                     oKey.SetValue("Maximized", "True")
                 Else
                     oKey.SetValue("Maximized", "False")
@@ -596,7 +596,7 @@ Friend Class DocumentSelectorWindow
 
 
         If DocumentSelector.UseDocFolders = True Then
-            gdfControl.Visibility = Windows.Visibility.Visible
+            gdfControl.Visibility = Visibility.Visible
             dfControl.SelectionOnlyMode = True
             dfControl.IncludeAllNode = True
             dfControl.DefaultRootName = DocumentSelector.DocFolderDefaultRootName
@@ -609,21 +609,21 @@ Friend Class DocumentSelectorWindow
             dfControl.Clear()
 
             If mbDocFoldersPinned = True Then
-                dfControlShow.Visibility = Windows.Visibility.Collapsed
-                gdfControlHeader.Visibility = Windows.Visibility.Visible
-                dfControl.Visibility = Windows.Visibility.Visible
+                dfControlShow.Visibility = Visibility.Collapsed
+                gdfControlHeader.Visibility = Visibility.Visible
+                dfControl.Visibility = Visibility.Visible
             Else
-                dfControlShow.Visibility = Windows.Visibility.Visible
-                gdfControlHeader.Visibility = Windows.Visibility.Collapsed
-                dfControl.Visibility = Windows.Visibility.Collapsed
+                dfControlShow.Visibility = Visibility.Visible
+                gdfControlHeader.Visibility = Visibility.Collapsed
+                dfControl.Visibility = Visibility.Collapsed
             End If
 
             If mbDocFoldersPinned = True Then
-                imgUnPinned.Visibility = Windows.Visibility.Collapsed
-                imgPinned.Visibility = Windows.Visibility.Visible
+                imgUnPinned.Visibility = Visibility.Collapsed
+                imgPinned.Visibility = Visibility.Visible
             Else
-                imgPinned.Visibility = Windows.Visibility.Collapsed
-                imgUnPinned.Visibility = Windows.Visibility.Visible
+                imgPinned.Visibility = Visibility.Collapsed
+                imgUnPinned.Visibility = Visibility.Visible
             End If
 
             ' The tree is reloaded from an ApplicationIdle timer so the documents tab can render
@@ -636,16 +636,16 @@ Friend Class DocumentSelectorWindow
 
         Else
 
-            gdfControl.Visibility = Windows.Visibility.Collapsed
+            gdfControl.Visibility = Visibility.Collapsed
 
             StartListDocumentsTimer()
 
         End If
 
         If pvPreview.Pinned = True Then
-            gPreviewShow.Visibility = Windows.Visibility.Collapsed
-            gPreview.Visibility = Windows.Visibility.Visible
-            tSizePreview.Visibility = Windows.Visibility.Visible
+            gPreviewShow.Visibility = Visibility.Collapsed
+            gPreview.Visibility = Visibility.Visible
+            tSizePreview.Visibility = Visibility.Visible
             Dim nCalcTmp As Integer
 
             Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
@@ -717,11 +717,11 @@ Friend Class DocumentSelectorWindow
 
         ' If the data layer cannot be created, the folder pane is hidden and oDS is left unset.
         If oData Is Nothing Then
-            gdfControl.Visibility = Windows.Visibility.Collapsed
+            gdfControl.Visibility = Visibility.Collapsed
             Exit Sub
         End If
 
-        Dim oMatter As New System.Data.OleDb.OleDbParameter("@matter", Data.OleDb.OleDbType.VarChar, 20)
+        Dim oMatter As New System.Data.OleDb.OleDbParameter("@matter", OleDb.OleDbType.VarChar, 20)
         oMatter.Value = msSelectedMatter
 
         Dim oParams As OleDb.OleDbParameter() = New OleDb.OleDbParameter() {oMatter}
@@ -777,7 +777,7 @@ Friend Class DocumentSelectorWindow
     End Sub
 
     Private Sub lvDocuments_SelectionChanged(sender As System.Object, e As System.Windows.Controls.SelectionChangedEventArgs)
-        If gPreview.Visibility = Windows.Visibility.Collapsed Then Exit Sub
+        If gPreview.Visibility = Visibility.Collapsed Then Exit Sub
         If lvDocuments Is Nothing Then
             pvPreview.Clear()
             Exit Sub
@@ -893,16 +893,16 @@ Friend Class DocumentSelectorWindow
     End Sub
 
     Private Sub dfControlShow_MouseEnter(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles dfControlShow.MouseEnter
-        dfControlShow.Visibility = Windows.Visibility.Collapsed
-        gdfControlHeader.Visibility = Windows.Visibility.Visible
-        dfControl.Visibility = Windows.Visibility.Visible
+        dfControlShow.Visibility = Visibility.Collapsed
+        gdfControlHeader.Visibility = Visibility.Visible
+        dfControl.Visibility = Visibility.Visible
     End Sub
     Private Sub gdfControl_MouseLeave(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles gdfControl.MouseLeave
         ' When the tree is pinned, it stays open after the pointer leaves.
         If mbDocFoldersPinned = False Then
-            gdfControlHeader.Visibility = Windows.Visibility.Collapsed
-            dfControl.Visibility = Windows.Visibility.Collapsed
-            dfControlShow.Visibility = Windows.Visibility.Visible
+            gdfControlHeader.Visibility = Visibility.Collapsed
+            dfControl.Visibility = Visibility.Collapsed
+            dfControlShow.Visibility = Visibility.Visible
         End If
     End Sub
 
@@ -912,11 +912,11 @@ Friend Class DocumentSelectorWindow
         ' preparation, and the new state is saved for later sessions.
         mbDocFoldersPinned = Not mbDocFoldersPinned
         If mbDocFoldersPinned = True Then
-            imgUnPinned.Visibility = Windows.Visibility.Collapsed
-            imgPinned.Visibility = Windows.Visibility.Visible
+            imgUnPinned.Visibility = Visibility.Collapsed
+            imgPinned.Visibility = Visibility.Visible
         Else
-            imgPinned.Visibility = Windows.Visibility.Collapsed
-            imgUnPinned.Visibility = Windows.Visibility.Visible
+            imgPinned.Visibility = Visibility.Collapsed
+            imgUnPinned.Visibility = Visibility.Visible
         End If
 
         Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
@@ -925,9 +925,9 @@ Friend Class DocumentSelectorWindow
     End Sub
 
     Private Sub gPreviewShow_MouseEnter(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles gPreviewShow.MouseEnter
-        gPreviewShow.Visibility = Windows.Visibility.Collapsed
-        gPreview.Visibility = Windows.Visibility.Visible
-        tSizePreview.Visibility = Windows.Visibility.Visible
+        gPreviewShow.Visibility = Visibility.Collapsed
+        gPreview.Visibility = Visibility.Visible
+        tSizePreview.Visibility = Visibility.Visible
 
         Dim nCalcTmp As Integer
 
@@ -1001,10 +1001,10 @@ Friend Class DocumentSelectorWindow
     ''' preview closes once the user moves away from it.
     ''' </summary>
     Private Sub HidePreviewIfNotPinned()
-        If gPreview.Visibility = Windows.Visibility.Visible AndAlso pvPreview.Pinned = False Then
-            gPreview.Visibility = Windows.Visibility.Collapsed
-            tSizePreview.Visibility = Windows.Visibility.Collapsed
-            gPreviewShow.Visibility = Windows.Visibility.Visible
+        If gPreview.Visibility = Visibility.Visible AndAlso pvPreview.Pinned = False Then
+            gPreview.Visibility = Visibility.Collapsed
+            tSizePreview.Visibility = Visibility.Collapsed
+            gPreviewShow.Visibility = Visibility.Visible
             ' The column is set to Auto so that the collapsed preview gives its space to the list.
             gcMainPreview.Width = GridLength.Auto
         End If
