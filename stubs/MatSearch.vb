@@ -42,7 +42,7 @@ Namespace KHWPFMatSearch
 
             For Each oChoice As MatterSearchChoice In oChoices
                 Dim btnChoice As New Button With {.Content = oChoice.ButtonOption, .IsDefault = oChoice.DefaultOption}
-                AddHandler btnChoice.Click, Sub() oWindow.DialogResult = lvMatters.SelectedItem IsNot Nothing
+                AddHandler btnChoice.Click, Sub() If lvMatters.SelectedItem IsNot Nothing Then oWindow.DialogResult = True
                 spButtons.Children.Add(btnChoice)
             Next
             spButtons.Children.Add(New Button With {.Content = "Cancel", .IsCancel = True})
