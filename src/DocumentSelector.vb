@@ -79,7 +79,6 @@ Public Class DocumentSelector
 				'No
 				Return mnHandlerPrivileges
 			End If
-			msLastHandlerRetrieved = ComponentLogon.LogonHandler.sHandler
 			mnHandlerPrivileges = 0
 			Dim cData As EvlavelData.KHData = Nothing
 			Try
@@ -99,6 +98,8 @@ Public Class DocumentSelector
 			End Try
 
 			If cDataSet Is Nothing = False Then
+				'Only a query that answered is kept, so a failed one is tried again on the next read.
+				msLastHandlerRetrieved = ComponentLogon.LogonHandler.sHandler
 				If cDataSet.Tables Is Nothing = False Then
 					If cDataSet.Tables.Count > 0 Then
 						If cDataSet.Tables(0).Rows Is Nothing = False Then

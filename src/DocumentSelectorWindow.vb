@@ -42,6 +42,7 @@ Friend Class DocumentSelectorWindow
     Private WithEvents dtSearchDocuments As System.Windows.Threading.DispatcherTimer
 
     Private mbDocFoldersPinned As Boolean = False
+    Private mbActivated As Boolean = False
 
     Public Sub New()
 
@@ -245,6 +246,7 @@ Friend Class DocumentSelectorWindow
 
             End Try
         End If
+        If appKey IsNot Nothing Then appKey.Dispose()
 
         Return oKey
 
@@ -253,6 +255,10 @@ Friend Class DocumentSelectorWindow
     Private Sub DocumentSelectorWindow_Activated(sender As Object, e As System.EventArgs) Handles Me.Activated
 
         DisableMinimizeButton(Me)
+        ' The stored pins and bounds are applied on the first activation only, so a later one
+        ' neither undoes a move nor attaches the size handler again.
+        If mbActivated Then Exit Sub
+        mbActivated = True
         Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
 
         ' Pin states are stored as the strings "True" or "False" and converted with CBool. An
@@ -350,6 +356,7 @@ Friend Class DocumentSelectorWindow
                 Me.Width = nWidth
             End If
         End If
+        oKey.Dispose()
 
         ' This is attached only after the stored bounds have been applied, so restoring them on
         ' the first activation does not write them back.
@@ -406,6 +413,7 @@ Friend Class DocumentSelectorWindow
                 End If
             End If
         Next
+        oKey.Dispose()
 
     End Sub
 
@@ -668,6 +676,7 @@ Friend Class DocumentSelectorWindow
             Catch
             End Try
             gcMainList.Width = New GridLength(nCalcTmp, GridUnitType.Star)
+            oKey.Dispose()
 
         End If
 
@@ -728,6 +737,7 @@ Friend Class DocumentSelectorWindow
 
         ' The parameter is declared as VarChar 20, holding the current matter code.
         oDS = oData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetMatterDocFolderTree]", oParams, True)
+        oData.Dispose()
 
     End Sub
 
@@ -840,6 +850,7 @@ Friend Class DocumentSelectorWindow
         ' values back as star weights.
         oKey.SetValue("MainListWidth", nListWidth.ToString)
         oKey.SetValue("MainPreviewWidth", (gDocInfoData.ActualWidth - nMouseX + 1).ToString)
+        oKey.Dispose()
 
     End Sub
 
@@ -921,6 +932,7 @@ Friend Class DocumentSelectorWindow
 
         Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
         oKey.SetValue("DocFoldersPinned", mbDocFoldersPinned.ToString, Microsoft.Win32.RegistryValueKind.String)
+        oKey.Dispose()
 
     End Sub
 
@@ -949,6 +961,7 @@ Friend Class DocumentSelectorWindow
         Catch
         End Try
         gcMainList.Width = New GridLength(nCalcTmp, GridUnitType.Star)
+        oKey.Dispose()
 
         ' lvDocuments_SelectionChanged does nothing while the preview is collapsed, so the current
         ' selection is previewed here when the pane is shown.
@@ -988,12 +1001,14 @@ Friend Class DocumentSelectorWindow
 
         Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
         oKey.SetValue("PreviewPinned", pvPreview.Pinned.ToString, Microsoft.Win32.RegistryValueKind.String)
+        oKey.Dispose()
     End Sub
     Private Sub pvPreview_UnpinThis() Handles pvPreview.UnpinThis
         pvPreview.Pinned = False
 
         Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
         oKey.SetValue("PreviewPinned", pvPreview.Pinned.ToString, Microsoft.Win32.RegistryValueKind.String)
+        oKey.Dispose()
     End Sub
 
     ''' <summary>

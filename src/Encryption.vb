@@ -120,8 +120,13 @@ Friend NotInheritable Class Encryption
         ' plaintext is never longer than ciphertext.
         Dim plainTextBytes As Byte() = New Byte(cipherTextBytes.Length - 1) {}
 
-        ' Start decrypting.
-        Dim decryptedByteCount As Integer = cryptoStream.Read(plainTextBytes, 0, plainTextBytes.Length)
+        ' Start decrypting. A read may return only part of the data, so read until none is left.
+        Dim decryptedByteCount As Integer = 0
+        Dim readByteCount As Integer
+        Do
+            readByteCount = cryptoStream.Read(plainTextBytes, decryptedByteCount, plainTextBytes.Length - decryptedByteCount)
+            decryptedByteCount += readByteCount
+        Loop While readByteCount > 0
 
         ' Close both streams.
         memoryStream.Close()

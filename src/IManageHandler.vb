@@ -60,6 +60,7 @@ Public Class IManageHandler
 
         ' User specific IMANAGE account
         IManageUser = String.Empty
+        IManagePassword = String.Empty
 
         Dim oDS As DataSet
 
@@ -675,6 +676,9 @@ Public Class IManageHandler
                     End If
                 Catch ex As Exception
                 End Try
+                ' An empty class or location takes the default class and folder.
+                If sIMClass = "" Then sIMClass = DefaultIManageClass
+                If sIMFolder = "" Then sIMFolder = DefaultIManageFolder
                 Try
                     If Not (oDs Is Nothing) Then
                         oDs.Dispose()
@@ -722,15 +726,15 @@ Public Class IManageHandler
 
             Dim nIndex As Integer = 0
             ' Up to 10 failed copies are allowed, 500 ms apart, which is about 5 seconds of
-            ' waiting. Only thrown exceptions count as attempts.
+            ' waiting. A copy that throws or leaves no file counts as an attempt.
             While nIndex < 10
                 Try
                     NetworkSecurity.FileCopy(sDocumentPath, sWorkFolder & "\" & sDocumentPath.Substring(sDocumentPath.LastIndexOf("\") + 1), True)
                     If NetworkSecurity.FileExists(sWorkFolder & "\" & sDocumentPath.Substring(sDocumentPath.LastIndexOf("\") + 1)) Then Exit While
                 Catch ex As Exception
-                    nIndex = nIndex + 1
-                    Threading.Thread.Sleep(500)
                 End Try
+                nIndex = nIndex + 1
+                Threading.Thread.Sleep(500)
             End While
 
             If Not NetworkSecurity.FileExists(sWorkFolder & "\" & sDocumentPath.Substring(sDocumentPath.LastIndexOf("\") + 1)) Then Return ""

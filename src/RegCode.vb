@@ -29,16 +29,20 @@ Class RegCode
 
         If reg Is Nothing Then Return 0
 
+        Dim regOutlook As RegistryKey = reg
         Try
             reg = reg.OpenSubKey("CurVer", RegistryKeyPermissionCheck.ReadSubTree)
         Catch ex As Exception
             Return (0)
+        Finally
+            regOutlook.Dispose()
         End Try
 
         If reg Is Nothing Then Return (0)
 
         ' A missing default value gives "0", so the result is 0.
         sVersion = reg.GetValue("", "0").ToString
+        reg.Dispose()
 
         Try
             ' With no dot, LastIndexOf gives -1, so the +1 keeps the whole string.
@@ -129,6 +133,8 @@ Class RegCode
         End If
         If regKey Is Nothing Then Return Nothing
 
+        regEvlaVel.Dispose()
+        regKeyParent.Dispose()
         Return regKey
     End Function
 
@@ -189,6 +195,8 @@ Class RegCode
         End If
         If regKey Is Nothing Then Return Nothing
 
+        regEvlaVel.Dispose()
+        regKeyParent.Dispose()
         Return regKey
     End Function
 
@@ -249,6 +257,8 @@ Class RegCode
         End If
         If regKey Is Nothing Then Return Nothing
 
+        regEvlaVel.Dispose()
+        regKeyParent.Dispose()
         Return regKey
     End Function
     ''' <summary>
@@ -325,6 +335,9 @@ Class RegCode
         End If
         If regKey Is Nothing Then Return Nothing
 
+        regKeyCHG.Dispose()
+        regEvlaVel.Dispose()
+        regKeyParent.Dispose()
         Return regKey
     End Function
     ''' <summary>
@@ -462,6 +475,8 @@ Class RegCode
         End If
         If regKey Is Nothing Then Return Nothing
 
+        regEvlaVel.Dispose()
+        regKeyParent.Dispose()
         Return regKey
     End Function
 End Class

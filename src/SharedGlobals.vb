@@ -166,10 +166,9 @@ Friend Class SharedGlobals
         End Try
     End Function
 
-    Public Shared Function ExecuteQueryStayConnected(sql As String) As Boolean
-        Dim semaphoreSlim As New System.Threading.SemaphoreSlim(1, 1)
-        semaphoreSlim.Wait()
+    Private Shared ReadOnly semaphoreSlim As New System.Threading.SemaphoreSlim(1, 1)
 
+    Public Shared Function ExecuteQueryStayConnected(sql As String) As Boolean
         Dim oData As New KHData
 
         Try
@@ -182,6 +181,8 @@ Friend Class SharedGlobals
         Catch
         End Try
 
+        ' Held until the Finally below, so one query runs at a time.
+        semaphoreSlim.Wait()
         Try
             If oData.EvlavelConnection Is Nothing Then
                 Return False
@@ -230,6 +231,7 @@ Friend Class SharedGlobals
             End Try
         Finally
             'the connection will have to remain open until the calling procedure complets its processing!
+            semaphoreSlim.Release()
         End Try
     End Function
 

@@ -56,13 +56,17 @@ Public Class FilingTests
     End Sub
 
     <Fact>
-    Public Sub StoreFile_FilesUnderAListedClass_ElseTheReferenceWithoutAnEvlavelClass_ElseDOC()
+    Public Sub StoreFile_FilesUnderAListedClass_ElseTheReferenceWithoutAnEvlavelClass_ElseDOC_WithTheDefaultsForAnEmptyClassOrFolder()
+        Run("DELETE FROM SystemSettings WHERE Name IN (@p0, @p1)", "IManageDefaultClass", "IManageDefaultFolder")
+        Run("INSERT INTO IManageClassFolders VALUES (@p0, @p1)", "LEGAL", String.Empty)
         IManageHandler.StoreFile(AddDocument(8004, "FIL/0001", "Letter.docx", "LET"))
         IManageHandler.StoreFile(AddDocument(8005, "FIL/0001", "Memo.docx", "MEMO"))
+        IManageHandler.StoreFile(AddDocument(8007, "FIL/0001", "Form.docx", "FORM"))
         Run("DELETE FROM IManageClassReferences WHERE EvlavelClass = @p0", String.Empty)
         IManageHandler.StoreFile(AddDocument(8006, "FIL/0001", "Note.docx", "MEMO"))
 
-        Assert.Equal({"LETTER", "GENERAL", "DOC"}, ListedDocuments().Cast(Of Xml.XmlNode).Select(Function(oDocument) oDocument.Attributes("ClassId").Value))
+        Assert.Equal({"LETTER", "GENERAL", "LEGAL", "DOC"}, ListedDocuments().Cast(Of Xml.XmlNode).Select(Function(oDocument) oDocument.Attributes("ClassId").Value))
+        Assert.Equal({"Documents\Letters", "Documents\Legal"}, {1, 3}.Select(Function(n) XElement.Load(Path.Combine(msDatabase, n & ".profile")).@DestinationFolderPath))
     End Sub
 
     Private Sub WriteProfile(nNumber As Integer, ParamArray oAttributes As XAttribute())

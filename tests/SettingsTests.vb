@@ -6,11 +6,11 @@ Public Class SettingsTests
     <Fact>
     Public Sub SetHandlerCode_DecryptsTheHandlersAccount_AndLeavesItEmptyWithoutSettings()
         Run("DELETE FROM UserSettings WHERE Handler IN (@p0, @p1)", "TST1", "TST2")
-        Run("INSERT INTO UserSettings VALUES (@p0, @p1, @p2), (@p0, @p3, @p4)", "TST1", "IManageUserID", Encryption.Encrypt("jsmith"), "IManagePassword", Encryption.Encrypt("s3cret'"))
+        Run("INSERT INTO UserSettings VALUES (@p0, @p1, @p2), (@p0, @p3, @p4)", "TST1", "IManageUserID", Encryption.Encrypt("jsmith"), "IManagePassword", Encryption.Encrypt("s3cret' and a passphrase of several blocks"))
         ResetIManageHandler()
         IManageHandler.SetHandlerCode("TST1")
         Assert.Equal("jsmith", IManageHandler.IManageUser)
-        Assert.Equal("s3cret'", IManageHandler.IManagePassword)
+        Assert.Equal("s3cret' and a passphrase of several blocks", IManageHandler.IManagePassword)
 
         ResetIManageHandler()
         IManageHandler.SetHandlerCode("TST2")
