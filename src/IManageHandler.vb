@@ -8,7 +8,7 @@ Public Class IManageHandler
     ''' <summary>
     ''' Holds 0 when not yet checked, 1 when active and 2 when inactive or the check failed.
     ''' </summary>
-    Private Shared nImanageActive As Integer = 0
+    Private Shared mnIManageActive As Integer = 0
 
     ''' <summary>
     ''' Nothing means not yet read. ReadIManageConfig sets these to String.Empty first, so the
@@ -133,11 +133,11 @@ Public Class IManageHandler
 
     Public Shared ReadOnly Property bIManageActive As Boolean
         Get
-            If nImanageActive = 0 Then
+            If mnIManageActive = 0 Then
                 ' This is set to 2 before the query, so any failure leaves the integration
                 ' inactive. The result is cached for the life of the process and nothing resets
                 ' it.
-                nImanageActive = 2
+                mnIManageActive = 2
 
                 Dim oDS As DataSet = Nothing
                 Dim oRow As DataRow = Nothing
@@ -154,7 +154,7 @@ Public Class IManageHandler
                         ' A value that cannot be compared with 1 throws, is caught below and
                         ' leaves the inactive state.
                         If oRow("ACTIVE") = 1 Then
-                            nImanageActive = 1
+                            mnIManageActive = 1
                         End If
                         oRow = Nothing
                     End If
@@ -170,7 +170,7 @@ Public Class IManageHandler
                 End Try
             End If
 
-            If nImanageActive = 1 Then
+            If mnIManageActive = 1 Then
                 Return True
             End If
 
@@ -405,8 +405,6 @@ Public Class IManageHandler
 
         Dim sIMClient As String = ""
         Dim sIMMatterNum As String = ""
-        Dim oDS As DataSet = Nothing
-        Dim oDR As DataRow = Nothing
 
         sIMClient = sIMMatter
         Try
@@ -617,9 +615,6 @@ Public Class IManageHandler
             sWorkFolder = CreateATempFolder()
         Catch ex As Exception
         End Try
-        If Not sWorkFolder = "" Then
-
-        End If
 
         Dim sSQL As String
 
@@ -687,14 +682,14 @@ Public Class IManageHandler
                 Catch ex As Exception
                 End Try
 
-                Dim oFileExists As Boolean = False
+                Dim bFileExists As Boolean = False
                 If String.IsNullOrEmpty(sDocumentPath) = False Then
                     Try
-                        oFileExists = NetworkSecurity.FileExists(sDocumentPath)
+                        bFileExists = NetworkSecurity.FileExists(sDocumentPath)
                     Catch ex As Exception
                     End Try
                 End If
-                If oFileExists = False Then
+                If bFileExists = False Then
                     Return ""
                 End If
             Catch ex As Exception
@@ -792,50 +787,49 @@ Public Class IManageHandler
         ' This is the IMANAGE file type not evlavel
         Dim sFileType As String = ""
         Try
-            ' With no dot, LastIndexOf gives -1 and the whole path is taken, which SetProfileType
+            ' With no dot, LastIndexOf gives -1 and the whole path is taken, which GetProfileType
             ' maps to "".
             sFileType = sDocumentPath.Substring(sDocumentPath.LastIndexOf(".") + 1).ToLower()
         Catch
             sFileType = ""
         End Try
 
-        Dim sDocProfileType As String = ""
-        sDocProfileType = SetProfileType(sFileType)
+        Dim sDocProfileType As String = GetProfileType(sFileType)
 
-        Dim sUsefulDocription As String = ""
+        Dim sIMMatterNum As String = ""
         Try
             ' IMatter is split at its last dot here, while ListIMDocs splits at the first dot. For
             ' "1234.00.05" this gives "1234.00" and "05", but ListIMDocs gives "1234" and "00.05".
-            sUsefulDocription = sIMatter.Substring(sIMatter.LastIndexOf(".") + 1)
+            sIMMatterNum = sIMatter.Substring(sIMatter.LastIndexOf(".") + 1)
         Catch ex As Exception
-            sUsefulDocription = ""
+            sIMMatterNum = ""
         End Try
 
-        Dim sOriginalName As String = ""
+        Dim sIMClient As String = ""
         Try
-            sOriginalName = sIMatter.Substring(0, sIMatter.LastIndexOf("."))
+            sIMClient = sIMatter.Substring(0, sIMatter.LastIndexOf("."))
         Catch ex As Exception
-            sOriginalName = sIMatter
+            sIMClient = sIMatter
         End Try
 
-        Dim resUser As WorksiteAdapter = Nothing
+        Dim oWorksiteAdapter As WorksiteAdapter = Nothing
         Try
-            resUser = New WorksiteAdapter()
+            oWorksiteAdapter = New WorksiteAdapter()
         Catch
         End Try
 
-        If resUser Is Nothing Then
+        If oWorksiteAdapter Is Nothing Then
             Return ""
         End If
 
         Try
             If String.IsNullOrEmpty(IManageUser) Then
-                resUser.Connect(IManageServer)
+                oWorksiteAdapter.Connect(IManageServer)
             Else
-                resUser.Connect(IManageServer, IManageUser, IManagePassword)
+                oWorksiteAdapter.Connect(IManageServer, IManageUser, IManagePassword)
             End If
         Catch
-            resUser = Nothing
+            oWorksiteAdapter = Nothing
             Return ""
         End Try
 
@@ -845,14 +839,14 @@ Public Class IManageHandler
         Try
             fileProfile = New Domain.ProfileDataItems
         Catch ex As Exception
-            resUser.Disconnect()
-            resUser = Nothing
+            oWorksiteAdapter.Disconnect()
+            oWorksiteAdapter = Nothing
             Return ""
         End Try
 
         If fileProfile Is Nothing Then
-            resUser.Disconnect()
-            resUser = Nothing
+            oWorksiteAdapter.Disconnect()
+            oWorksiteAdapter = Nothing
             Return ""
         End If
 
@@ -863,19 +857,19 @@ Public Class IManageHandler
             fileProfile.Add(Domain.ProfileAttribute.Operator, sIMUser)
         Catch ex As Exception
             fileProfile = Nothing
-            resUser.Disconnect()
-            resUser = Nothing
+            oWorksiteAdapter.Disconnect()
+            oWorksiteAdapter = Nothing
             Return ""
         End Try
 
         Try
             fileProfile.Add(Domain.ProfileAttribute.Description, sDesc)
-            fileProfile.Add(Domain.ProfileAttribute.ExternalDocumentNumber, sOriginalName)
-            fileProfile.Add(Domain.ProfileAttribute.ExternalVersionNumber, sUsefulDocription)
+            fileProfile.Add(Domain.ProfileAttribute.ExternalDocumentNumber, sIMClient)
+            fileProfile.Add(Domain.ProfileAttribute.ExternalVersionNumber, sIMMatterNum)
         Catch ex As Exception
             fileProfile = Nothing
-            resUser.Disconnect()
-            resUser = Nothing
+            oWorksiteAdapter.Disconnect()
+            oWorksiteAdapter = Nothing
             Return ""
         End Try
 
@@ -886,15 +880,15 @@ Public Class IManageHandler
             importDocument = New Domain.ImportDocumentInput
         Catch ex As Exception
             fileProfile = Nothing
-            resUser.Disconnect()
-            resUser = Nothing
+            oWorksiteAdapter.Disconnect()
+            oWorksiteAdapter = Nothing
             Return ""
         End Try
 
         If importDocument Is Nothing Then
             fileProfile = Nothing
-            resUser.Disconnect()
-            resUser = Nothing
+            oWorksiteAdapter.Disconnect()
+            oWorksiteAdapter = Nothing
             Return ""
         End If
 
@@ -907,15 +901,15 @@ Public Class IManageHandler
         Catch ex As Exception
             importDocument = Nothing
             fileProfile = Nothing
-            resUser.Disconnect()
-            resUser = Nothing
+            oWorksiteAdapter.Disconnect()
+            oWorksiteAdapter = Nothing
             Return ""
         End Try
 
         Dim sDocId As String = ""
 
         Try
-            sDocId = resUser.ImportDocument(importDocument)
+            sDocId = oWorksiteAdapter.ImportDocument(importDocument)
         Catch
         End Try
 
@@ -931,15 +925,15 @@ Public Class IManageHandler
             importDocument.WindowHandle = 0
 
             Try
-                sDocId = resUser.ImportDocument(importDocument)
+                sDocId = oWorksiteAdapter.ImportDocument(importDocument)
             Catch ex As Exception
                 sDocId = "Import failed." & ex.ToString & ": " & ex.Message
 
                 importDocument = Nothing
                 fileProfile = Nothing
 
-                resUser.Disconnect()
-                resUser = Nothing
+                oWorksiteAdapter.Disconnect()
+                oWorksiteAdapter = Nothing
 
                 Return ""
             End Try
@@ -948,8 +942,8 @@ Public Class IManageHandler
         importDocument = Nothing
         fileProfile = Nothing
 
-        resUser.Disconnect()
-        resUser = Nothing
+        oWorksiteAdapter.Disconnect()
+        oWorksiteAdapter = Nothing
 
         If sDocId = "" Then Return ""
 
@@ -970,7 +964,7 @@ Public Class IManageHandler
     ''' Maps a lower-case extension to an iManage type code. An unlisted or upper-case extension
     ''' gives "".
     ''' </summary>
-    Private Shared Function SetProfileType(sExtension As String)
+    Private Shared Function GetProfileType(sExtension As String) As String
 
         Dim sAns As String = ""
 
@@ -1028,7 +1022,7 @@ Public Class IManageHandler
     Private Shared Function CreateATempFolder() As String
         Dim sFolder As String
         Dim sDate As String
-        Dim sTime As String()
+        Dim sDateFolders As String()
         Dim sAns As String = ""
 
         sDate = Date.Today.ToString("yyyyMMdd")
@@ -1042,15 +1036,15 @@ Public Class IManageHandler
         Try
             'Only want to retain the current day files. Remove existing date folders
             If NetworkSecurity.DirectoryGetDirectories(System.IO.Path.GetTempPath() + "IMHandlerWrk").Length > 0 Then
-                sTime = NetworkSecurity.DirectoryGetDirectories(System.IO.Path.GetTempPath() + "IMHandlerWrk")
+                sDateFolders = NetworkSecurity.DirectoryGetDirectories(System.IO.Path.GetTempPath() + "IMHandlerWrk")
 
-                For Each sTemp As String In sTime
-                    Dim sDirDate As String = sTemp.Substring(sTemp.LastIndexOf("\") + 1)
+                For Each sDateFolder As String In sDateFolders
+                    Dim sDirDate As String = sDateFolder.Substring(sDateFolder.LastIndexOf("\") + 1)
                     ' Delete all folders not in current date
                     If sDirDate <> sDate Then
                         Try
-                            If NetworkSecurity.DirectoryExists(sTemp) Then
-                                NetworkSecurity.DirectoryDelete(sTemp, True)
+                            If NetworkSecurity.DirectoryExists(sDateFolder) Then
+                                NetworkSecurity.DirectoryDelete(sDateFolder, True)
                             End If
                         Catch
                         End Try
