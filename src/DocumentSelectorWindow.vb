@@ -4,13 +4,13 @@ Imports System.Windows.Input
 
 Friend Class DocumentSelectorWindow
 
-    Private Declare Function GetWindowLong% Lib "user32.dll" Alias "GetWindowLongA" (ByVal prmlngWindowHandle%, ByVal prmlngIndex%)
+    Private Declare Function GetWindowLong% Lib "user32.dll" Alias "GetWindowLongA" (ByVal hWnd%, ByVal nIndex%)
     Private Declare Function SetWindowLong% Lib "user32.dll" Alias "SetWindowLongA" (ByVal hWnd%, ByVal nIndex%, ByVal dwNewLong%)
 
     Private Const WS_MAXIMIZEBOX = &H10000
     Private Const WS_MINIMIZEBOX = &H20000
     Private Const WS_SYSMENU = &H80000
-    Private Const GWL_Style = -16
+    Private Const GWL_STYLE = -16
 
     ''' <summary>
     ''' This stays empty until a matter is chosen; the documents tab is only enabled after that.
@@ -138,14 +138,13 @@ Friend Class DocumentSelectorWindow
 
             tbCodeWidth.Text = sMatterCode & "/" & sMatterNumber
 
-            Dim dslvFRC As New List(Of MatterItem)
+            Dim oRecentMatters As New List(Of MatterItem)
 
             Try
 
 
                 'POPULATE MATTER SEARCH ACTION START
-                Dim sXMLFilter As String = String.Empty
-                sXMLFilter = "<search closed=""N"" orderby="""" order=""ASC"" howmany=""500"" handler=""" & ComponentLogon.LogonHandler.sHandler.ToString.Replace("'", "''") & """ which=""2"" search="""" departmentfilter="""" worktypefilter="""" filecolourfilter="""" />"
+                Dim sXMLFilter As String = "<search closed=""N"" orderby="""" order=""ASC"" howmany=""500"" handler=""" & ComponentLogon.LogonHandler.sHandler.ToString.Replace("'", "''") & """ which=""2"" search="""" departmentfilter="""" worktypefilter="""" filecolourfilter="""" />"
 
                 Dim oParam As OleDb.OleDbParameter
 
@@ -175,7 +174,7 @@ Friend Class DocumentSelectorWindow
                                     oItm.Name = CStr(oRow.Item("Name"))
                                     oItm.Description = CStr(oRow.Item("Description"))
 
-                                    dslvFRC.Add(oItm)
+                                    oRecentMatters.Add(oItm)
 
                                 Next
 
@@ -198,7 +197,7 @@ Friend Class DocumentSelectorWindow
             End Try
 
             ' Bound even when the search failed, in which case the recent list is empty.
-            lvRecentCases.ItemsSource = dslvFRC
+            lvRecentCases.ItemsSource = oRecentMatters
 
             Try
                 oData.Dispose()
@@ -218,13 +217,13 @@ Friend Class DocumentSelectorWindow
 
         ' ORing the bit in and then subtracting it clears the minimize box whether or not it was
         ' set before. This runs on activation because the window handle exists by then.
-        Dim lStlye As Integer = GetWindowLong(CInt(lWinHandle), GWL_Style)
-        lStlye = lStlye Or WS_MINIMIZEBOX 'this enables it
-        lStlye = lStlye - WS_MINIMIZEBOX 'this disables it
-        SetWindowLong(CInt(lWinHandle), GWL_Style, lStlye)
+        Dim lStyle As Integer = GetWindowLong(CInt(lWinHandle), GWL_STYLE)
+        lStyle = lStyle Or WS_MINIMIZEBOX 'this enables it
+        lStyle = lStyle - WS_MINIMIZEBOX 'this disables it
+        SetWindowLong(CInt(lWinHandle), GWL_STYLE, lStyle)
     End Sub
 
-    Private Function GetDSW() As Microsoft.Win32.RegistryKey
+    Private Function GetWindowRegistryKey() As Microsoft.Win32.RegistryKey
 
         Dim appKey As Microsoft.Win32.RegistryKey = RegCode.GetAppRegistryKey
         Dim oKey As Microsoft.Win32.RegistryKey = Nothing
@@ -259,19 +258,19 @@ Friend Class DocumentSelectorWindow
         ' neither undoes a move nor attaches the size handler again.
         If mbActivated Then Exit Sub
         mbActivated = True
-        Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
+        Dim oKey As Microsoft.Win32.RegistryKey = GetWindowRegistryKey()
 
         ' Pin states are stored as the strings "True" or "False" and converted with CBool. An
         ' unreadable value leaves the current state unchanged.
-        Dim sTmp1 As String = CStr(oKey.GetValue("DocFoldersPinned", "False"))
+        Dim sDocFoldersPinned As String = CStr(oKey.GetValue("DocFoldersPinned", "False"))
         Try
-            mbDocFoldersPinned = CBool(sTmp1)
+            mbDocFoldersPinned = CBool(sDocFoldersPinned)
         Catch
         End Try
 
-        Dim sTmp2 As String = CStr(oKey.GetValue("PreviewPinned", "False"))
+        Dim sPreviewPinned As String = CStr(oKey.GetValue("PreviewPinned", "False"))
         Try
-            pvPreview.Pinned = CBool(sTmp2)
+            pvPreview.Pinned = CBool(sPreviewPinned)
         Catch
         End Try
 
@@ -365,7 +364,7 @@ Friend Class DocumentSelectorWindow
     End Sub
 
     Private Sub DocumentSelectorWindow_SizeChanged(sender As System.Object, e As System.Windows.SizeChangedEventArgs)
-        Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
+        Dim oKey As Microsoft.Win32.RegistryKey = GetWindowRegistryKey()
 
         ' All bounds values are deleted first. If the window overlaps no screen, nothing is saved,
         ' and the next activation keeps the default placement because Maximized is missing.
@@ -418,26 +417,26 @@ Friend Class DocumentSelectorWindow
     End Sub
 
     Private Sub lvRecentCases_MouseDoubleClick(sender As System.Object, e As System.Windows.Input.MouseButtonEventArgs) Handles lvRecentCases.MouseDoubleClick
-        Dim oMatterStart As MatterItem = Nothing
+        Dim oMatter As MatterItem = Nothing
         ' OriginalSource can be any element inside the item template, so its DataContext is read
         ' late-bound. A double-click on empty space finds no MatterItem and does nothing.
         If e.OriginalSource IsNot Nothing Then
             If e.OriginalSource.GetType.GetProperty("DataContext") IsNot Nothing Then
                 Try
-                    oMatterStart = TryCast(e.OriginalSource.DataContext, MatterItem)
+                    oMatter = TryCast(e.OriginalSource.DataContext, MatterItem)
                 Catch
                 End Try
             End If
         End If
-        If oMatterStart IsNot Nothing Then
-            msSelectedMatter = oMatterStart.Code
-            msSelectedDescription = oMatterStart.Description
-            msSelectedClientName = oMatterStart.Name
+        If oMatter IsNot Nothing Then
+            msSelectedMatter = oMatter.Code
+            msSelectedDescription = oMatter.Description
+            msSelectedClientName = oMatter.Name
 
-            tbSelectedCase.Text = oMatterStart.Code
+            tbSelectedCase.Text = oMatter.Code
             tbSelectedCaseDescription.Text = (msSelectedClientName.Trim & " / " & msSelectedDescription.Trim)
 
-            oMatterStart = Nothing
+            oMatter = Nothing
 
             ' The search text is cleared before the tab switch, while tbSearch_TextChanged still
             ' ignores changes. Selecting the documents tab then triggers PrepareDocumentsTab,
@@ -455,16 +454,16 @@ Friend Class DocumentSelectorWindow
         If lvRecentCases Is Nothing Then Exit Sub
         If lvRecentCases.SelectedItems Is Nothing Then Exit Sub
         If lvRecentCases.SelectedItems.Count <> 1 Then Exit Sub
-        Dim oMatterStart As MatterItem = CType(lvRecentCases.SelectedItem, MatterItem)
-        If oMatterStart IsNot Nothing Then
-            msSelectedMatter = oMatterStart.Code
-            msSelectedDescription = oMatterStart.Description
-            msSelectedClientName = oMatterStart.Name
+        Dim oMatter As MatterItem = CType(lvRecentCases.SelectedItem, MatterItem)
+        If oMatter IsNot Nothing Then
+            msSelectedMatter = oMatter.Code
+            msSelectedDescription = oMatter.Description
+            msSelectedClientName = oMatter.Name
 
-            tbSelectedCase.Text = oMatterStart.Code
+            tbSelectedCase.Text = oMatter.Code
             tbSelectedCaseDescription.Text = (msSelectedClientName.Trim & " / " & msSelectedDescription.Trim)
 
-            oMatterStart = Nothing
+            oMatter = Nothing
 
             tiDocuments.IsEnabled = True
         End If
@@ -508,16 +507,16 @@ Friend Class DocumentSelectorWindow
         oMatSearch.oConn = oData
 
         Dim bCancelled As Boolean = False
-        Dim oMatterStart As KHWPFMatSearch.MatterListEntry = Nothing
+        Dim oMatter As KHWPFMatSearch.MatterListEntry = Nothing
 
-        Dim bdsShowOnStartupList As New System.Collections.Generic.List(Of KHWPFMatSearch.MatterSearchChoice)
+        Dim oSearchChoices As New System.Collections.Generic.List(Of KHWPFMatSearch.MatterSearchChoice)
 
-        Dim otmpmsc1 As New KHWPFMatSearch.MatterSearchChoice
-        otmpmsc1.ButtonOption = "Select"
-        otmpmsc1.DefaultOption = True
-        bdsShowOnStartupList.Add(otmpmsc1)
+        Dim oSelectChoice As New KHWPFMatSearch.MatterSearchChoice
+        oSelectChoice.ButtonOption = "Select"
+        oSelectChoice.DefaultOption = True
+        oSearchChoices.Add(oSelectChoice)
 
-        oMatSearch.AdvancedMatterSearchForFramework(System.Windows.Window.GetWindow(Me), IntPtr.Zero, sLoginHandler, "Select " & KHWPFMatSearch.Globals.CaseLabel, "Select " & KHWPFMatSearch.Globals.CaseLabel, bCancelled, bdsShowOnStartupList, oMatterStart, False, False, False, False, String.Empty, Nothing)
+        oMatSearch.AdvancedMatterSearchForFramework(System.Windows.Window.GetWindow(Me), IntPtr.Zero, sLoginHandler, "Select " & KHWPFMatSearch.Globals.CaseLabel, "Select " & KHWPFMatSearch.Globals.CaseLabel, bCancelled, oSearchChoices, oMatter, False, False, False, False, String.Empty, Nothing)
 
         oMatSearch = Nothing
         ' The data object is disposed only after the search call has returned.
@@ -526,18 +525,18 @@ Friend Class DocumentSelectorWindow
         Catch
         End Try
 
-        ' bCancelled and oMatterStart are ByRef outputs of the search call; oMatterStart is read
+        ' bCancelled and oMatter are ByRef outputs of the search call; oMatter is read
         ' only when the search was not cancelled.
         If bCancelled = False Then
 
-            msSelectedMatter = oMatterStart.Matter
-            msSelectedDescription = oMatterStart.Description
-            msSelectedClientName = oMatterStart.Name
+            msSelectedMatter = oMatter.Matter
+            msSelectedDescription = oMatter.Description
+            msSelectedClientName = oMatter.Name
 
-            tbSelectedCase.Text = oMatterStart.Matter
+            tbSelectedCase.Text = oMatter.Matter
             tbSelectedCaseDescription.Text = (msSelectedClientName.Trim & " / " & msSelectedDescription.Trim)
 
-            oMatterStart = Nothing
+            oMatter = Nothing
 
             tiDocuments.IsEnabled = True
             tbSearch.Text = String.Empty
@@ -654,28 +653,28 @@ Friend Class DocumentSelectorWindow
             gPreviewShow.Visibility = Visibility.Collapsed
             gPreview.Visibility = Visibility.Visible
             tSizePreview.Visibility = Visibility.Visible
-            Dim nCalcTmp As Integer
+            Dim nStarWeight As Integer
 
-            Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
+            Dim oKey As Microsoft.Win32.RegistryKey = GetWindowRegistryKey()
 
 
             ' Star weights default to 2 for the preview and 5 for the list when nothing is stored
             ' or the stored value does not parse.
-            Dim sPreviewWidth As String = CStr(oKey.GetValue("MainPreviewWidth", "2"))
-            nCalcTmp = 2
+            Dim sStoredWidth As String = CStr(oKey.GetValue("MainPreviewWidth", "2"))
+            nStarWeight = 2
             Try
-                nCalcTmp = CInt(sPreviewWidth)
+                nStarWeight = CInt(sStoredWidth)
             Catch
             End Try
-            gcMainPreview.Width = New GridLength(nCalcTmp, GridUnitType.Star)
+            gcMainPreview.Width = New GridLength(nStarWeight, GridUnitType.Star)
 
-            sPreviewWidth = CStr(oKey.GetValue("MainListWidth", "5"))
-            nCalcTmp = 5
+            sStoredWidth = CStr(oKey.GetValue("MainListWidth", "5"))
+            nStarWeight = 5
             Try
-                nCalcTmp = CInt(sPreviewWidth)
+                nStarWeight = CInt(sStoredWidth)
             Catch
             End Try
-            gcMainList.Width = New GridLength(nCalcTmp, GridUnitType.Star)
+            gcMainList.Width = New GridLength(nStarWeight, GridUnitType.Star)
             oKey.Dispose()
 
         End If
@@ -775,11 +774,11 @@ Friend Class DocumentSelectorWindow
         ' below because the old selection no longer applies.
         RemoveHandler lvDocuments.SelectionChanged, AddressOf lvDocuments_SelectionChanged
         lvDocuments.ItemsSource = oDocs
-        Dim oDis As System.Windows.Threading.Dispatcher = System.Windows.Window.GetWindow(Me).Dispatcher
+        Dim oDispatcher As System.Windows.Threading.Dispatcher = System.Windows.Window.GetWindow(Me).Dispatcher
         ' Invoking an empty action at Render priority lets pending layout and binding work at
         ' Render priority or higher run first, so selection events raised by the new ItemsSource
         ' fire while the handler is still detached.
-        oDis.Invoke(New Action(AddressOf SharedGlobals.DummySub), System.Windows.Threading.DispatcherPriority.Render)
+        oDispatcher.Invoke(New Action(AddressOf SharedGlobals.DummySub), System.Windows.Threading.DispatcherPriority.Render)
         AddHandler lvDocuments.SelectionChanged, AddressOf lvDocuments_SelectionChanged
 
         pvPreview.Clear()
@@ -821,9 +820,7 @@ Friend Class DocumentSelectorWindow
 
         Dim oMousePosition As Point = Mouse.GetPosition(gDocInfoData)
 
-        Dim oLV = lvDocuments
-        Dim oExactPoint As New Point(0.0, 0.0)
-        Dim oLVLocation As Point = oLV.TranslatePoint(oExactPoint, gDocInfoData)
+        Dim oLVLocation As Point = lvDocuments.TranslatePoint(New Point(0.0, 0.0), gDocInfoData)
 
         ' The list is kept at least 300 px wide from its left edge, and the preview at least 120
         ' px. For example, with a width of 1000, the list at X 10 and the mouse at 200: nMouseX
@@ -844,7 +841,7 @@ Friend Class DocumentSelectorWindow
         gcMainPreview.Width = New GridLength(gDocInfoData.ActualWidth - nMouseX + 1, GridUnitType.Star)
 
 
-        Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
+        Dim oKey As Microsoft.Win32.RegistryKey = GetWindowRegistryKey()
 
         ' Saved on every drag step; PrepareDocumentsTab and gPreviewShow_MouseEnter read these
         ' values back as star weights.
@@ -930,7 +927,7 @@ Friend Class DocumentSelectorWindow
             imgUnPinned.Visibility = Visibility.Visible
         End If
 
-        Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
+        Dim oKey As Microsoft.Win32.RegistryKey = GetWindowRegistryKey()
         oKey.SetValue("DocFoldersPinned", mbDocFoldersPinned.ToString, Microsoft.Win32.RegistryValueKind.String)
         oKey.Dispose()
 
@@ -941,26 +938,26 @@ Friend Class DocumentSelectorWindow
         gPreview.Visibility = Visibility.Visible
         tSizePreview.Visibility = Visibility.Visible
 
-        Dim nCalcTmp As Integer
+        Dim nStarWeight As Integer
 
-        Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
+        Dim oKey As Microsoft.Win32.RegistryKey = GetWindowRegistryKey()
 
 
-        Dim sPreviewWidth As String = CStr(oKey.GetValue("MainPreviewWidth", "2"))
-        nCalcTmp = 2
+        Dim sStoredWidth As String = CStr(oKey.GetValue("MainPreviewWidth", "2"))
+        nStarWeight = 2
         Try
-            nCalcTmp = CInt(sPreviewWidth)
+            nStarWeight = CInt(sStoredWidth)
         Catch
         End Try
-        gcMainPreview.Width = New GridLength(nCalcTmp, GridUnitType.Star)
+        gcMainPreview.Width = New GridLength(nStarWeight, GridUnitType.Star)
 
-        sPreviewWidth = CStr(oKey.GetValue("MainListWidth", "5"))
-        nCalcTmp = 5
+        sStoredWidth = CStr(oKey.GetValue("MainListWidth", "5"))
+        nStarWeight = 5
         Try
-            nCalcTmp = CInt(sPreviewWidth)
+            nStarWeight = CInt(sStoredWidth)
         Catch
         End Try
-        gcMainList.Width = New GridLength(nCalcTmp, GridUnitType.Star)
+        gcMainList.Width = New GridLength(nStarWeight, GridUnitType.Star)
         oKey.Dispose()
 
         ' lvDocuments_SelectionChanged does nothing while the preview is collapsed, so the current
@@ -999,14 +996,14 @@ Friend Class DocumentSelectorWindow
     Private Sub pvPreview_PinThis() Handles pvPreview.PinThis
         pvPreview.Pinned = True
 
-        Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
+        Dim oKey As Microsoft.Win32.RegistryKey = GetWindowRegistryKey()
         oKey.SetValue("PreviewPinned", pvPreview.Pinned.ToString, Microsoft.Win32.RegistryValueKind.String)
         oKey.Dispose()
     End Sub
     Private Sub pvPreview_UnpinThis() Handles pvPreview.UnpinThis
         pvPreview.Pinned = False
 
-        Dim oKey As Microsoft.Win32.RegistryKey = GetDSW()
+        Dim oKey As Microsoft.Win32.RegistryKey = GetWindowRegistryKey()
         oKey.SetValue("PreviewPinned", pvPreview.Pinned.ToString, Microsoft.Win32.RegistryValueKind.String)
         oKey.Dispose()
     End Sub
