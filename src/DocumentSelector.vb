@@ -9,23 +9,23 @@ Public Class DocumentSelector
 #Region "Shared Methods"
 
     Public Shared Function SelectDocument(ByVal nOwner As IntPtr, ByVal SelectDocType As DocumentType) As String
-        Dim DocumentSelector As New DocumentSelectorWindow
+        Dim oWindow As New DocumentSelectorWindow
         If nOwner <> IntPtr.Zero Then
-            Dim wi As New System.Windows.Interop.WindowInteropHelper(DocumentSelector)
+            Dim wi As New System.Windows.Interop.WindowInteropHelper(oWindow)
             wi.Owner = nOwner
             wi = Nothing
 		End If
 		Select Case SelectDocType
 			Case DocumentType.Word
-				DocumentSelector.DoListDocumentType = KHDocumentSelector.DocumentListItem.ListDocumentType.Document
+				oWindow.DoListDocumentType = KHDocumentSelector.DocumentListItem.ListDocumentType.Document
 			Case DocumentType.Excel
-				DocumentSelector.DoListDocumentType = KHDocumentSelector.DocumentListItem.ListDocumentType.Spreadsheet
+				oWindow.DoListDocumentType = KHDocumentSelector.DocumentListItem.ListDocumentType.Spreadsheet
 			Case DocumentType.Powerpoint
-				DocumentSelector.DoListDocumentType = KHDocumentSelector.DocumentListItem.ListDocumentType.Presentation
+				oWindow.DoListDocumentType = KHDocumentSelector.DocumentListItem.ListDocumentType.Presentation
 		End Select
-		If DocumentSelector.ShowDialog.GetValueOrDefault Then
-			If DocumentSelector.SelectedDocument IsNot Nothing Then
-				SelectDocument = DocumentSelector.SelectedDocument.FilePath
+		If oWindow.ShowDialog.GetValueOrDefault Then
+			If oWindow.SelectedDocument IsNot Nothing Then
+				SelectDocument = oWindow.SelectedDocument.FilePath
 			Else
 				SelectDocument = String.Empty
 			End If
@@ -37,8 +37,8 @@ Public Class DocumentSelector
 	Public Shared ReadOnly Property DocFolderDefaultRootName As String
         Get
             Dim sSetting As String = GetConfigurationSetting("DocFolderDefaultRootName")
-            If String.IsNullOrEmpty(sSetting.ToString.Trim) Then sSetting = "Documents"
-            Return sSetting.ToString.Trim
+            If String.IsNullOrEmpty(sSetting.Trim) Then sSetting = "Documents"
+            Return sSetting.Trim
         End Get
     End Property
 
