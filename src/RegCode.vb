@@ -209,7 +209,6 @@ Class RegCode
         Dim regEvlaVel As RegistryKey
         Dim appName As String
 
-        appName = ""
         appName = "KHDesign"
 
         'HKEY_CURRENT_USER
@@ -268,12 +267,8 @@ Class RegCode
     Friend Shared Function GetDictionaryRegistryKey() As RegistryKey
         Dim regKey As RegistryKey
         Dim regKeyParent As RegistryKey
-        Dim regEvlaVel As RegistryKey
-        Dim regKeyCHG As RegistryKey
-        Dim appName As String
-
-        appName = ""
-        appName = "KHDesign"
+        Dim regMicrosoft As RegistryKey
+        Dim regSpelling As RegistryKey
 
         'HKEY_CURRENT_USER
         regKeyParent = Nothing
@@ -291,52 +286,52 @@ Class RegCode
         If (regKeyParent Is Nothing) Then Return Nothing
 
         'HKEY_CURRENT_USER\Software\Microsoft
-        regEvlaVel = Nothing
+        regMicrosoft = Nothing
         Try
-            regEvlaVel = regKeyParent.OpenSubKey("Microsoft", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            regMicrosoft = regKeyParent.OpenSubKey("Microsoft", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If regEvlaVel Is Nothing Then
+        If regMicrosoft Is Nothing Then
             Try
-                regEvlaVel = regKeyParent.CreateSubKey("Microsoft", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                regMicrosoft = regKeyParent.CreateSubKey("Microsoft", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
-        If regEvlaVel Is Nothing Then Return Nothing
+        If regMicrosoft Is Nothing Then Return Nothing
 
         'Software\Microsoft\Spelling
-        regKeyCHG = Nothing
+        regSpelling = Nothing
         Try
-            regKeyCHG = regEvlaVel.OpenSubKey("Spelling", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            regSpelling = regMicrosoft.OpenSubKey("Spelling", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
-        If regKeyCHG Is Nothing Then
+        If regSpelling Is Nothing Then
             Try
-                regKeyCHG = regEvlaVel.CreateSubKey("Spelling", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                regSpelling = regMicrosoft.CreateSubKey("Spelling", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
-        If regKeyCHG Is Nothing Then Return Nothing
+        If regSpelling Is Nothing Then Return Nothing
 
         'Software\Microsoft\Spelling\Dictionaries
         regKey = Nothing
         Try
-            regKey = regKeyCHG.OpenSubKey("Dictionaries", RegistryKeyPermissionCheck.ReadWriteSubTree)
+            regKey = regSpelling.OpenSubKey("Dictionaries", RegistryKeyPermissionCheck.ReadWriteSubTree)
         Catch ex As Exception
         End Try
         If regKey Is Nothing Then
             Try
-                regKey = regKeyCHG.CreateSubKey("Dictionaries", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                regKey = regSpelling.CreateSubKey("Dictionaries", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Catch ex As Exception
                 Return Nothing
             End Try
         End If
         If regKey Is Nothing Then Return Nothing
 
-        regKeyCHG.Dispose()
-        regEvlaVel.Dispose()
+        regSpelling.Dispose()
+        regMicrosoft.Dispose()
         regKeyParent.Dispose()
         Return regKey
     End Function

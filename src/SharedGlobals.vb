@@ -236,7 +236,6 @@ Friend Class SharedGlobals
     End Function
 
     Public Shared Sub DummySub()
-        Dim nValue As Integer = 0
     End Sub
 
 End Class
